@@ -114,8 +114,8 @@ Module Module1
                 ldisptt("Tile high =" & stih)
                 ldisptt("Tile wide =" & stiw)
 
-                notx = CInt((iwide + stiw - 1) / stiw)
-                noty = CInt((ihigh + stih - 1) / stih)
+                notx = (iwide + stiw - 1) \ stiw
+                noty = (ihigh + stih - 1) \ stih
                 ldisptt("Number of tiles wide = " & notx)
 
                 stripno = stih
@@ -195,8 +195,9 @@ Module Module1
                 k = iwide - 1
                 For r = 0 To stripno - 1
                     ' RGBA strips and tiles come back bottom row first, so rows are taken in
-                    ' reverse to fill the tile table top down.
-                    ip = (stripno - r - 1) * iwide
+                    ' reverse to fill the tile table top down. A short last tile still fills
+                    ' all stih rows, with the image's rows at the end.
+                    ip = (If(tifile.IsTiled, stih, stripno) - r - 1) * iwide
                     For c = 0 To k
                         o = rastermap(ip + c)
                         ' LibTiff RGBA rasters keep red in the low byte, so red and blue are
