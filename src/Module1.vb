@@ -56,8 +56,9 @@ Module Module1
             End
         End If
         ' Every ".vif" in the lowercased path becomes "vif", so "Map.VIF" gives the folder
-        ' "mapvif".
+        ' "mapvif"; a name without ".vif" gets "vif" added, so "map" gives "mapvif".
         vpath = Replace(LCase(vfile), ".vif", "vif")
+        If vpath = LCase(vfile) Then vpath &= "vif"
         If Directory.Exists(vpath) Then Directory.Delete(vpath, True)
         Directory.CreateDirectory(vpath)
         FileOpen(filenov, vfile, OpenMode.Binary, OpenAccess.ReadWrite)
@@ -312,7 +313,7 @@ Module Module1
         End If
         obuff(bsize) = lastcolr + runl * 16777216
         bsize += 1
-        If bsize < 512 * 4 - 1 Then obuff(bsize + 1) = -1
+        If bsize < 512 * 4 Then obuff(bsize) = -1
         FilePut(filenow, obuff)
         FileClose(filenow)
         ' boff counts blocks of 2048 four-byte entries. A tile of up to 2048 runs therefore

@@ -62,12 +62,12 @@ Public Class ConversionTests
         End Using
     End Function
 
-    ' The 64 by 64 pixels of a tile file, row by row, from its runs.
+    ' The pixels of a tile file, row by row, from its runs up to the -1 that ends them.
     Shared Function Decode(file As String) As List(Of Integer)
         Dim bytes = IO.File.ReadAllBytes(file), px As New List(Of Integer)
         For i = 0 To bytes.Length - 4 Step 4
-            If px.Count >= 64 * 64 Then Exit For
             Dim e = BitConverter.ToInt32(bytes, i)
+            If e = -1 Then Exit For
             px.AddRange(Enumerable.Repeat(e And &HFFFFFF, ((e >> 24) And 255) + 1))
         Next
         Return px
@@ -85,9 +85,14 @@ Public Class ConversionTests
         Assert.Equal(150, BitConverter.ToInt32(header, 8))
         Assert.Equal(100, BitConverter.ToInt32(header, 12))
         Assert.EndsWith("6$" & bytes, out.TrimEnd())
+        ' An output name without ".vif" gets the same header, and its tiles go to "plainvif".
+        Run("strips.tif", "plain", "64", "true")
+        Assert.Equal(header, File.ReadAllBytes(Path.Combine(work, "plain")))
+        Assert.Equal(6, Directory.GetFiles(Path.Combine(work, "plainvif")).Length)
         For ty = 0 To 149 Step 64
             For tx = 0 To 99 Step 64
                 Dim px = Decode(Path.Combine(work, "mapvif", $"vif_1_{ty}_{tx}.vif"))
+                Assert.Equal(64 * 64, px.Count)
                 For y = ty To Math.Min(ty + 64, 150) - 1
                     For x = tx To Math.Min(tx + 64, 100) - 1
                         Assert.Equal(Picture(x, y), px((y - ty) * 64 + x - tx))
