@@ -72,7 +72,7 @@ Module Module1
         Dim i, j, k, rawscanline As Int32
         Dim pps As Single
         Dim rastermap() As Int32
-        Dim scanline12() As Int32
+        Dim tileraster() As Int32
         Dim ip, stih, stiw, notx, noty, r, c, col As Int32
         Dim f As FieldValue()
         Dim j1, stripno, o As Int32
@@ -120,7 +120,7 @@ Module Module1
                 ldisptt("Number of tiles wide = " & notx)
 
                 stripno = stih
-                ReDim scanline12(stih * stiw - 1)
+                ReDim tileraster(stih * stiw - 1)
             Else
                 noty = tifile.NumberOfStrips
                 st_info = tifile.StripSize
@@ -167,7 +167,7 @@ Module Module1
                 End If
                 If tifile.IsTiled Then
                     For col = 0 To notx - 1
-                        If Not tifile.ReadRGBATile(col * stiw, j1, scanline12) Then
+                        If Not tifile.ReadRGBATile(col * stiw, j1, tileraster) Then
                             MsgBox("Could not read image")
                             Exit Sub
                         End If
@@ -176,7 +176,7 @@ Module Module1
                                 ' Pixels of the edge TIFF tile that lie past the image width are
                                 ' dropped.
                                 If col * stiw + j < iwide Then
-                                    rastermap(i * iwide + col * stiw + j) = scanline12(i * stiw + j)
+                                    rastermap(i * iwide + col * stiw + j) = tileraster(i * stiw + j)
                                 End If
                             Next
                         Next
