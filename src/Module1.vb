@@ -70,7 +70,7 @@ Module Module1
         Dim st_info As Int32
         Dim tifile As Tiff = Tiff.Open(ifile, "r")
         Dim i, j, k, rawscanline As Int32
-        Dim pps As Single
+        Dim bytesperpixel As Single
         Dim rastermap() As Int32
         Dim tileraster() As Int32
         Dim ip, stih, stiw, notx, noty, r, c, col As Int32
@@ -127,11 +127,11 @@ Module Module1
                 ldisptt("Stripsize=" & st_info)
                 rawscanline = tifile.ScanlineSize
                 ldisptt("Raw scanline=" & rawscanline)
-                ' This is bytes per pixel. Rows per strip = strip bytes / bytes per pixel / width,
+                ' Rows per strip = strip bytes / bytes per pixel / width,
                 ' so 24000 / 3 / 1000 = 8 rows.
-                pps = rawscanline / iwide
-                ldisptt("Pixels per sample=" & pps)
-                stripno = CInt(st_info / pps / iwide)
+                bytesperpixel = rawscanline / iwide
+                ldisptt("Pixels per sample=" & bytesperpixel)
+                stripno = CInt(st_info / bytesperpixel / iwide)
                 ldisptt("Stripcount=" & stripno)
             End If
 
