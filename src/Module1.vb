@@ -75,7 +75,7 @@ Module Module1
         Dim tileraster() As Int32
         Dim ip, stih, stiw, notx, noty, r, c, col As Int32
         Dim f As FieldValue()
-        Dim j1, stripno, o As Int32
+        Dim j1, rowsperstrip, o As Int32
         Dim ptr As Int64
         Dim voff As Integer
         Dim stile As Int32
@@ -119,7 +119,7 @@ Module Module1
                 noty = (ihigh + stih - 1) \ stih
                 ldisptt("Number of tiles wide = " & notx)
 
-                stripno = stih
+                rowsperstrip = stih
                 ReDim tileraster(stih * stiw - 1)
             Else
                 noty = tifile.NumberOfStrips
@@ -131,8 +131,8 @@ Module Module1
                 ' so 24000 / 3 / 1000 = 8 rows.
                 bytesperpixel = rawscanline / iwide
                 ldisptt("Pixels per sample=" & bytesperpixel)
-                stripno = CInt(st_info / bytesperpixel / iwide)
-                ldisptt("Stripcount=" & stripno)
+                rowsperstrip = CInt(st_info / bytesperpixel / iwide)
+                ldisptt("Stripcount=" & rowsperstrip)
             End If
 
             ldisptt("Number of strips = " & noty)
@@ -159,11 +159,11 @@ Module Module1
             last_tile = -1
             ty = 0
             voff = 0
-            ReDim rastermap(stripno * iwide - 1)
+            ReDim rastermap(rowsperstrip * iwide - 1)
             For stile = 1 To noty
                 ' The last strip may be short, so only the rows that remain are copied.
-                If stile * stripno > ihigh Then
-                    stripno = ihigh - j1
+                If stile * rowsperstrip > ihigh Then
+                    rowsperstrip = ihigh - j1
                 End If
                 If tifile.IsTiled Then
                     For col = 0 To notx - 1
@@ -192,13 +192,13 @@ Module Module1
                     Console.Write(Mid(perc, percp, 1))
                     perc = perc & "z"
                 End While
-                j1 += stripno
+                j1 += rowsperstrip
                 k = iwide - 1
-                For r = 0 To stripno - 1
+                For r = 0 To rowsperstrip - 1
                     ' RGBA strips and tiles come back bottom row first, so rows are taken in
                     ' reverse to fill the tile table top down. A short last tile still fills
                     ' all stih rows, with the image's rows at the end.
-                    ip = (If(tifile.IsTiled, stih, stripno) - r - 1) * iwide
+                    ip = (If(tifile.IsTiled, stih, rowsperstrip) - r - 1) * iwide
                     For c = 0 To k
                         o = rastermap(ip + c)
                         ' LibTiff RGBA rasters keep red in the low byte, so red and blue are
