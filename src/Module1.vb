@@ -67,7 +67,7 @@ Module Module1
     End Sub
 
     Friend Sub vmImage_fromTIF(filenov As Int32, ifile As String)
-        Dim st_info As Int32
+        Dim stripsize As Int32
         Dim tifile As Tiff = Tiff.Open(ifile, "r")
         Dim i, j, k, rawscanline As Int32
         Dim bytesperpixel As Single
@@ -123,15 +123,15 @@ Module Module1
                 ReDim tileraster(stih * stiw - 1)
             Else
                 noty = tifile.NumberOfStrips
-                st_info = tifile.StripSize
-                ldisptt("Stripsize=" & st_info)
+                stripsize = tifile.StripSize
+                ldisptt("Stripsize=" & stripsize)
                 rawscanline = tifile.ScanlineSize
                 ldisptt("Raw scanline=" & rawscanline)
                 ' Rows per strip = strip bytes / bytes per pixel / width,
                 ' so 24000 / 3 / 1000 = 8 rows.
                 bytesperpixel = rawscanline / iwide
                 ldisptt("Pixels per sample=" & bytesperpixel)
-                rowsperstrip = CInt(st_info / bytesperpixel / iwide)
+                rowsperstrip = CInt(stripsize / bytesperpixel / iwide)
                 ldisptt("Stripcount=" & rowsperstrip)
             End If
 
