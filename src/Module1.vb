@@ -231,7 +231,7 @@ Module Module1
     ''' </summary>
     Private Sub dumpstrips(ByRef toff As Long, il As Int32)
         ' Save entire strip from the tile table to file, tile by tile
-        Dim tlen, tcnt2, j, i, k, l, m As Int32
+        Dim tcol, j, i, k, l, m As Int32
 
         ' Put ref points on image
 
@@ -261,9 +261,8 @@ Module Module1
             Next
         End If
 
-        For tlen = 0 To ntilex
-            tcnt2 = tile2buff(tlen, il)
-            toff = toff + tcnt2
+        For tcol = 0 To ntilex
+            toff += tile2buff(tcol, il)
         Next
         ty += 1
     End Sub
